@@ -99,6 +99,7 @@ Public Class ClientWS
             Dim reader As New StreamReader(respStream)
 
             outXml = reader.ReadToEnd
+            reader.Close()
             Debug.Print(String.Format("[ClientWS.SendMessage] XML Out: {0} ", outXml))
 
         Catch ex As System.Web.Services.Protocols.SoapException
@@ -108,7 +109,7 @@ Public Class ClientWS
                 If Not (req Is Nothing) Then
                     ' Tries to read the server's reply body so it can go into the error document.
                     ' Any failure is ignored, and outXml keeps what it held.
-                    Dim response As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
+                    Dim response As HttpWebResponse = CType(CType(e, WebException).Response, HttpWebResponse)
                     Dim rStr As Stream = response.GetResponseStream()
                     Dim sr As StreamReader = New StreamReader(rStr)
                     outXml = sr.ReadToEnd
@@ -174,6 +175,7 @@ Public Class ClientWS
             Dim respStream As Stream = webResp.GetResponseStream()
             Dim reader As New StreamReader(respStream)
             jsonStr = reader.ReadToEnd
+            reader.Close()
 
             '' Formatando a Resposta do JSON para XML
             outXml = getXMLString(jsonStr)
