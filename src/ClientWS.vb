@@ -76,8 +76,7 @@ Public Class ClientWS
 
             Debug.Print(String.Format("[ClientWS.SendMessage] XML In: {0} ", xml))
 
-            Dim byteArray(-1) As Byte
-            byteArray = Encoding.UTF8.GetBytes(xml)
+            Dim byteArray() As Byte = Encoding.UTF8.GetBytes(xml)
             req = CType(System.Net.WebRequest.Create(urlStr), System.Net.HttpWebRequest)
             req.Method = "POST"
 
