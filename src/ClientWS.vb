@@ -210,15 +210,13 @@ Public Class ClientWS
         Dim byteArray() As Byte
         Dim utf8 As New System.Text.UTF8Encoding
         byteArray = utf8.GetBytes(texto)
-        Dim base64 As String = System.Convert.ToBase64String(byteArray)
-        Return base64
+        Return System.Convert.ToBase64String(byteArray)
     End Function
 
     Private Function getJSONString(ByVal xml As String) As String
         Dim js As New JavaScriptSerializer()
         ' Sends the whole input as one quoted JSON string. For example, abc becomes "abc".
-        Dim jsonString As String = js.Serialize(xml)
-        Return jsonString
+        Return js.Serialize(xml)
     End Function
 
     Private Function getXMLString(ByVal json As String) As String
